@@ -1,0 +1,9 @@
+namespace ProviderGeoCodingScheduledTask.My {
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("MyTemplate", "8.0.0.0")]
+    [System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Never)]
+    internal class MyApplication : global::Microsoft.VisualBasic.ApplicationServices.ApplicationBase {
+
+        public MyApplication() {
+        }
+    }
+}
