@@ -87,6 +87,7 @@ function readRpc(msg) {
     params.push([name, value]);
   }
   const [[, sql], , ...values] = params;
+  // SQL Server accepts a declared parameter that the statement leaves unused; SQLite refuses to bind it.
   return { sql, values: Object.fromEntries(values.filter(([name]) => sql.includes(name))) };
 }
 
