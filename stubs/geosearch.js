@@ -1,7 +1,7 @@
 // Stand-in for the svcGeoSearch SOAP web service: answers GetLatLong(address) on
 // localhost:8080/GeocodingService/svcGeoSearch.asmx. The ZIP at the end of the address gives the
 // coordinates (npm zipcodes); an unknown ZIP falls back to the city and state before it; an
-// unknown place gives an empty result.
+// unknown place gives an empty result; an address that ends without a ZIP gets a message saying so.
 const http = require('http');
 const zipcodes = require('zipcodes');
 
@@ -12,7 +12,7 @@ const escape = (s) => s.replace(/&/g, '&amp;').replace(/</g, '&lt;').replace(/>/
 function getLatLong(address) {
   const parts = address.split(',');
   const match = /^\s*(.*?)\s*(\d{5})(-\d{4})?\s*$/.exec(parts.pop());
-  if (!match) return '';
+  if (!match) return 'No ZIP code in address';
   const city = (parts.pop() || '').trim();
   const place = zipcodes.lookup(match[2]) || zipcodes.lookupByName(city, match[1])[0];
   return place ? `<Point><coordinates>${place.latitude},${place.longitude}` : '';

@@ -25,10 +25,11 @@ Public Class ScheduledRunTests
         Using cn As New SqlConnection(UtilityClass.DbConnectionString)
             cn.Open()
             PutRow(cn, 9001, "100 MAIN ST SUITE 5", "Beverly Hills", "CA", "90210")
-            PutRow(cn, 9002, "200 OAK AVE", "Springfield", "IL", "627011234")
+            PutRow(cn, 9002, "200 WESTERN AVE STE 2", "Springfield", "IL", "627011234")
             PutRow(cn, 9003, "USED 3 TIMES", "Beverly Hills", "CA", "90210")
             PutRow(cn, 9004, "#12", "Beverly Hills", "CA", "90210")
             PutRow(cn, 9005, "1 NOWHERE RD", "Nowhere", "ZZ", "00000")
+            PutRow(cn, 9006, "6 ELM ST", "Springfield", "IL", "")
         End Using
 
         Dim start As New ProcessStartInfo("mono", "ProviderGeoCodingScheduledTask.exe") With {
@@ -47,7 +48,7 @@ Public Class ScheduledRunTests
         Dim rows = UtilityClass.GetSqlData("SELECT * FROM tbl_GeoAddresses").Rows.Cast(Of DataRow)().ToDictionary(Function(r) CInt(r("AddressID")))
         Dim expected = {
             {"9001", "34.0901", "-118.4065", "100 MAIN ST, Beverly Hills, CA 90210"},
-            {"9002", "39.8", "-89.6495", "200 OAK AVE, Springfield, IL 62701-1234"},
+            {"9002", "39.8", "-89.6495", "200 WESTERN AVE, Springfield, IL 62701-1234"},
             {"9004", "34.0901", "-118.4065", "Beverly Hills, CA 90210"}}
         For i As Integer = 0 To expected.GetLength(0) - 1
             Dim row As DataRow = rows(CInt(expected(i, 0)))
@@ -56,7 +57,7 @@ Public Class ScheduledRunTests
             Assert.Equal(expected(i, 3), row("GeoAddressUsed").ToString)
             Assert.False(IsDBNull(row("GeoAddedDate")))
         Next
-        For Each untouched As Integer In {9003, 9005}
+        For Each untouched As Integer In {9003, 9005, 9006}
             Assert.True(IsDBNull(rows(untouched)("Geo_Lat")))
             Assert.True(IsDBNull(rows(untouched)("GeoAddressUsed")))
         Next

@@ -50,18 +50,20 @@ Module Module1
                     End If
                     ' Falls back to a city, state and ZIP lookup when the street is empty after
                     ' parsing or the street lookup returned nothing. If either call throws, the
-                    ' catch below swallows it and the row keeps its current values.
+                    ' catch below prints the error and the row keeps its current values.
                     If street.Length = 0 Or NEWgeo.Length = 0 Then
                         address = city & ", " & state & " " & origzip
                         NEWgeo = geo.GetLatLong(address).Replace("<Point><coordinates>", "")
                         Console.WriteLine(address + " : " + NEWgeo)
                     End If
                 Catch Ex As Exception
+                    Console.WriteLine(address + " : " + Ex.Message)
                 End Try
 
-                If NEWgeo.Length > 0 Then
+                If NEWgeo.Contains(",") Then
                     ' The text after the prefix is split at its first comma. For example, "12.5,
-                    ' -7.25" gives lat "12.5" and longi "-7.25".
+                    ' -7.25" gives lat "12.5" and longi "-7.25". A reply without a comma is no
+                    ' coordinates, and the row keeps its current values.
                     lat = Trim(NEWgeo.Substring(0, NEWgeo.IndexOf(",")))
                     longi = Trim(NEWgeo.Substring(NEWgeo.IndexOf(",") + 1, NEWgeo.Length - NEWgeo.IndexOf(",") - 1))
                     Try
@@ -106,7 +108,7 @@ Module Module1
 
     Private Function ParseStreet(ByVal street As String) As String
         street = TruncateString(street, "SUITE")
-        street = TruncateString(street, "STE")
+        street = TruncateString(street, "STE ")
         street = TruncateString(street, "#")
         street = TruncateString(street, "UNIT ")
         street = TruncateString(street, "USED")
