@@ -42,11 +42,14 @@ Public Class UtilityClass
             New Data.SqlClient.SqlCommand(sqlQuery,
                                           New Data.SqlClient.SqlConnection((DbConnectionString)))
         scSum.Connection.Open()
-        ds.Tables.Add("DataSet")
-        ' CloseConnection closes the connection when Load finishes with the reader, so the Close
-        ' below has nothing left to close.
-        ds.Tables.Item("DataSet").Load(scSum.ExecuteReader(CommandBehavior.CloseConnection))
-        scSum.Connection.Close()
+        Try
+            ds.Tables.Add("DataSet")
+            ' CloseConnection closes the connection when Load finishes with the reader, so the Close
+            ' below has nothing left to close unless the query failed.
+            ds.Tables.Item("DataSet").Load(scSum.ExecuteReader(CommandBehavior.CloseConnection))
+        Finally
+            scSum.Connection.Close()
+        End Try
         Return (ds.Tables.Item("DataSet"))
     End Function
 
