@@ -10,7 +10,7 @@ const { Database } = require('node-sqlite3-wasm');
 const db = new Database(path.join(__dirname, 'geocoding.db'));
 db.function('GetDate', () => new Date(Date.now() - new Date().getTimezoneOffset() * 60000).toISOString().replace('T', ' ').slice(0, 23));
 if (!db.get("SELECT name FROM sqlite_master WHERE type='table' AND name='tbl_GeoAddresses'"))
-  db.exec(fs.readFileSync(path.join(__dirname, '../001_ProviderGeoCodingScheduledTask/src/tbl_GeoAddresses.sql'), 'utf8'));
+  db.exec(fs.readFileSync(path.join(__dirname, '../ProviderGeoCodingScheduledTask/tbl_GeoAddresses.sql'), 'utf8'));
 
 const PACKET_SIZE = 4096;
 const COLLATION = Buffer.from([0x09, 0x04, 0xd0, 0x00, 0x34]); // Latin1_General, code page 1252
