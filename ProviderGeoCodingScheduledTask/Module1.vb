@@ -80,12 +80,12 @@ Module Module1
                                     .Parameters.Add("GeoAddressUsed", SqlDbType.VarChar).Value = address
                                     .Parameters.Add("AddressID", SqlDbType.Int).Value = addID
                                     .Parameters.Add("OrigZip", SqlDbType.VarChar).Value = zip
-                                    Dim r As Integer = .ExecuteNonQuery()
+                                    .ExecuteNonQuery()
                                 End With
                             End Using
                         End Using
                     Catch ex As Exception
-                        Console.Write(ex.Message.ToString)
+                        Console.Write(ex.Message)
                     End Try
                 End If
             End If
