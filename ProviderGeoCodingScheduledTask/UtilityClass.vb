@@ -38,17 +38,17 @@ Public Class UtilityClass
     Public Shared Function GetSqlData(ByVal sqlQuery As String) As System.Data.DataTable
         ' Loads the entire result set into memory before returning.
         Dim ds As Data.DataSet = New Data.DataSet
-        Dim scSum As Data.SqlClient.SqlCommand =
+        Dim cmdSql As Data.SqlClient.SqlCommand =
             New Data.SqlClient.SqlCommand(sqlQuery,
-                                          New Data.SqlClient.SqlConnection((DbConnectionString)))
-        scSum.Connection.Open()
+                                          New Data.SqlClient.SqlConnection(DbConnectionString))
+        cmdSql.Connection.Open()
         Try
             ds.Tables.Add("DataSet")
             ' CloseConnection closes the connection when Load finishes with the reader, so the Close
             ' below has nothing left to close unless the query failed.
-            ds.Tables.Item("DataSet").Load(scSum.ExecuteReader(CommandBehavior.CloseConnection))
+            ds.Tables.Item("DataSet").Load(cmdSql.ExecuteReader(CommandBehavior.CloseConnection))
         Finally
-            scSum.Connection.Close()
+            cmdSql.Connection.Close()
         End Try
         Return (ds.Tables.Item("DataSet"))
     End Function
