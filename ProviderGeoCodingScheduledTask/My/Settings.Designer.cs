@@ -21,7 +21,7 @@ namespace ProviderGeoCodingScheduledTask.My {
         [global::System.Configuration.DefaultSettingValueAttribute("http://geosearch.example/svcGeoSearch.asmx")]
         public string ProviderGeoCodingScheduledTask_webservicetesting_svcGeoSearch {
             get {
-                return global::Microsoft.VisualBasic.CompilerServices.Conversions.ToString(this["ProviderGeoCodingScheduledTask_webservicetesting_svcGeoSearch"]);
+                return (string)this["ProviderGeoCodingScheduledTask_webservicetesting_svcGeoSearch"];
             }
         }
     }
